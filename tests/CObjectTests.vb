@@ -7,7 +7,7 @@ Public Class CObjectTests
     Public Sub GetProcedureBindsValuesAndNullsTheRest()
         Dim loItem As New Item With {.Name = "a & b", .Amount = 2.5, .Created = #3/7/2004#, .Active = True}
         Dim loCommand As SqlCommand = loItem.GetProcedure(CObject.CommandType.SQLInsert)
-        Assert.Equal("insert into items (name, amount, quantity, created, active) values (@name, @amount, NULL, @created, @active)", loCommand.CommandText)
+        Assert.Equal("insert into items (name, amount, quantity, created, active) values (@name, @amount, NULL, @created, @active); select @@identity", loCommand.CommandText)
         Assert.Equal("a &amp; b", loCommand.Parameters("@name").Value)
         Assert.Equal(SqlDbType.VarChar, loCommand.Parameters("@name").SqlDbType)
         Assert.Equal(SqlDbType.Decimal, loCommand.Parameters("@amount").SqlDbType)

@@ -38,7 +38,7 @@ Public Class Item
     Protected Overrides Function ProcedureSigniture(ByVal peCommandType As CObject.CommandType) As String
         Select Case peCommandType
             Case CObject.CommandType.SQLInsert
-                Return "INSERT INTO items (name, amount, quantity, created, active) VALUES ({name}, {amount}, {quantity}, {created}, {active})"
+                Return "INSERT INTO items (name, amount, quantity, created, active) VALUES ({name}, {amount}, {quantity}, {created}, {active}); SELECT @@IDENTITY"
             Case CObject.CommandType.SQLUpdate
                 Return "UPDATE items SET name = {name}, amount = {amount}, quantity = {quantity}, created = {created}, active = {active} WHERE id = {id}"
             Case CObject.CommandType.SQLDelete
