@@ -57,6 +57,7 @@ Public Class CObjectTests
         For i As Integer = 0 To aoExpected.GetUpperBound(0)
             Assert.Equal(aoExpected(i, 1), loItem.DateString(ldDate, aoExpected(i, 0), loUS))
         Next
+        Assert.Equal("2004-03-07T10:15:30.2500000", loItem.DateString(New DateTime(2004, 3, 7, 10, 15, 30, 250), CObject.CObject.StringFormat.RoundTrip))
 
         Dim loCulture As CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try

@@ -71,7 +71,7 @@ Imports System.Web
     ''' <summary>
     ''' With no culture given, the current thread's culture is used. A format value not listed below
     ''' returns an empty string. E.g. Sortable gives "2004-03-07T00:00:00" in any culture, and
-    ''' RoundTrip gives "Sun, 07 Mar 2004 00:00:00 GMT".
+    ''' RoundTrip gives "2004-03-07T00:00:00.0000000".
     ''' </summary>
     Public Function DateString(ByVal dtDate As DateTime, Optional ByVal f As StringFormat = StringFormat.ShortDate, Optional ByVal pCultureInfo As System.Globalization.CultureInfo = Nothing) As String
         Dim sReturnString As String = String.Empty
@@ -95,7 +95,7 @@ Imports System.Web
             Case StringFormat.Month
                 sReturnString = dtDate.ToString("m", loCultureInfo)
             Case StringFormat.RoundTrip
-                sReturnString = dtDate.ToString("r", loCultureInfo)
+                sReturnString = dtDate.ToString("o", loCultureInfo)
             Case StringFormat.ShortDate
                 sReturnString = dtDate.ToString("d", loCultureInfo)
             Case StringFormat.Sortable
