@@ -19,9 +19,10 @@ Public Class Item
         MyBase.New(psKey)
     End Sub
 
+    ' Written with a capital, as a caller may write the column: CObject keeps fields by lower-cased name.
     Public Overrides ReadOnly Property Key() As String
         Get
-            Return "id"
+            Return "Id"
         End Get
     End Property
 

@@ -34,8 +34,10 @@ Public Class ObjectTests
         Assert.Equal(True, loRow("active"))
 
         loItem.Quantity = 4
+        loItem.Amount = 0.00001
         loItem.Save()
         Assert.Equal(4, Row(loItem.Id)("quantity"))
+        Assert.Equal(0.00001D, Row(loItem.Id)("amount"))
         Assert.Equal(1L, New Connection(Connection.SourceDataBase.GFISData).ExecuteScalar("SELECT COUNT(*) FROM items WHERE name = 'Tom &amp; Jerry'"))
     End Sub
 
@@ -52,6 +54,12 @@ Public Class ObjectTests
         Call New Connection(Connection.SourceDataBase.GFISData).ExecuteScalar("UPDATE items SET quantity = 9 WHERE id = " & loSaved.Id)
         loByInteger.Refresh()
         Assert.Equal(9, loByInteger.Quantity)
+
+        ' A row that is gone leaves the object empty and new, as loading a missing key does.
+        Call New Connection(Connection.SourceDataBase.GFISData).ExecuteScalar("DELETE FROM items WHERE id = " & loSaved.Id)
+        loByInteger.Refresh()
+        Assert.Equal(DataState.IsNew, loByInteger.State)
+        Assert.Equal("", loByInteger.Name)
     End Sub
 
     <Fact>
@@ -86,6 +94,17 @@ Public Class ObjectTests
         End Try
         Assert.True(loDropped.Id > 0)
         Assert.Null(Row(loDropped.Id))
+
+        ' A command that fails (SQL Server's datetime starts in 1753) rolls back what went before and closes the connection.
+        Dim loConn As IDbConnection = Nothing
+        Dim loKept As New Item With {.Name = "kept"}
+        Dim loFailing As New CTransaction
+        AddHandler loFailing.AfterSave, Sub(poObject, poTran, poConn) loConn = poConn
+        loFailing.AddObject(loKept)
+        loFailing.AddObject(New Item With {.Name = "too old", .Created = #1/1/1700#})
+        Assert.ThrowsAny(Of Exception)(Sub() loFailing.Save())
+        Assert.Equal(ConnectionState.Closed, loConn.State)
+        Assert.Null(Row(loKept.Id))
     End Sub
 
     <Fact>

@@ -77,42 +77,54 @@ Public Class CTransaction
             If moTran Is Nothing Then
                 moTran = moConn.BeginTransaction()
             End If
-            While Not mqueObjectsToSave.Count = 0        'Grab all in one pass until its empty
-                loCurrentObject = mqueObjectsToSave.Dequeue
-                ' Taken before BeforeSave runs, so the identity read-back follows the state the
-                ' object had when it was dequeued.
-                Dim lCurrentState As DataState = loCurrentObject.State
-                RaiseEvent BeforeSave(loCurrentObject, moTran, moConn)
-                'Since our commandobjects arent configured by report (klugey solution in the first place,) we have to use the command objects
-                'Not going to use the dataset here, as it becomes unpredictable for stored procedure execute
-                'after we bludgeon the dataset with the stored procedure, every column bound to the dataset will be updated
+            Try
+                While Not mqueObjectsToSave.Count = 0        'Grab all in one pass until its empty
+                    loCurrentObject = mqueObjectsToSave.Dequeue
+                    ' Taken before BeforeSave runs, so the identity read-back follows the state the
+                    ' object had when it was dequeued.
+                    Dim lCurrentState As DataState = loCurrentObject.State
+                    RaiseEvent BeforeSave(loCurrentObject, moTran, moConn)
+                    'Since our commandobjects arent configured by report (klugey solution in the first place,) we have to use the command objects
+                    'Not going to use the dataset here, as it becomes unpredictable for stored procedure execute
+                    'after we bludgeon the dataset with the stored procedure, every column bound to the dataset will be updated
 
-                Dim loCommand As SqlCommand = loCurrentObject.GetCommandObj
-                loCommand.Connection = moConn
-                loCommand.Transaction = moTran
-                ' A command with empty text is not run, but BeforeSave and AfterSave are still
-                ' raised for the object.
-                If loCommand.CommandText.Length > 0 Then
-                    ' HasOutPut covers every object in the queue. In this branch no identity is
-                    ' read back, even for new objects.
-                    If HasOutPut Then
-                        'If the stored procedure generates an OUTPUT result, capture it in an anonymous object and call back
-                        Dim loOutPut As Object = loCommand.ExecuteScalar
-                        RaiseEvent TransactionOutput(loOutPut)
-                    Else
-                        loCommand.ExecuteNonQuery()
-                        If lCurrentState = DataState.IsNew Then
-                            ' Runs on the same connection and transaction as the insert just
-                            ' executed. Once the key is stored, State reports IsDirty, so a later
-                            ' save runs the update.
-                            loCommand.CommandText = "SELECT @@IDENTITY"
-                            loCurrentObject.SetProperty(loCurrentObject.Key, loCommand.ExecuteScalar)
+                    Dim loCommand As SqlCommand = loCurrentObject.GetCommandObj
+                    loCommand.Connection = moConn
+                    loCommand.Transaction = moTran
+                    ' A command with empty text is not run, but BeforeSave and AfterSave are still
+                    ' raised for the object.
+                    If loCommand.CommandText.Length > 0 Then
+                        ' HasOutPut covers every object in the queue. In this branch no identity is
+                        ' read back, even for new objects.
+                        If HasOutPut Then
+                            'If the stored procedure generates an OUTPUT result, capture it in an anonymous object and call back
+                            Dim loOutPut As Object = loCommand.ExecuteScalar
+                            RaiseEvent TransactionOutput(loOutPut)
+                        Else
+                            loCommand.ExecuteNonQuery()
+                            If lCurrentState = DataState.IsNew Then
+                                ' Runs on the same connection and transaction as the insert just
+                                ' executed. Once the key is stored, State reports IsDirty, so a later
+                                ' save runs the update.
+                                loCommand.CommandText = "SELECT @@IDENTITY"
+                                loCurrentObject.SetProperty(loCurrentObject.Key, loCommand.ExecuteScalar)
+                            End If
                         End If
                     End If
-                End If
 
-                RaiseEvent AfterSave(loCurrentObject, moTran, moConn)
-            End While
+                    RaiseEvent AfterSave(loCurrentObject, moTran, moConn)
+                End While
+            Catch
+                ' A failing object rolls back the whole queue and closes the connection, unless the
+                ' transaction is a child's, whose caller does both.
+                If Not mbIsChildTransaction Then
+                    moTran.Rollback()
+                    moConn.Close()
+                    moTran = Nothing
+                    moConn = Nothing
+                End If
+                Throw
+            End Try
             If Not mbIsChildTransaction Then
                 ' Rolls back only when the TestMode environment variable is set and compares equal
                 ' to True. Otherwise the transaction is committed.
@@ -123,6 +135,9 @@ Public Class CTransaction
                 End If
                 ' Only the transaction that opened the connection closes it.
                 If Not (moConn.State = ConnectionState.Closed) Then moConn.Close()
+                ' A later Save opens a new connection and transaction.
+                moTran = Nothing
+                moConn = Nothing
             End If
         End If
     End Sub

@@ -72,10 +72,13 @@ Public Class CCollection
         Dim oTable As New DataTable("Name")
         Dim oData As CData
         oCommand.CommandTimeout = 300
-        oAdapter.Fill(oTable)
-        While (msqlConnection.State <> ConnectionState.Closed)
-            msqlConnection.Close()
-        End While
+        Try
+            oAdapter.Fill(oTable)
+        Finally
+            While (msqlConnection.State <> ConnectionState.Closed)
+                msqlConnection.Close()
+            End While
+        End Try
 
         If mbReturnDataTable Then
             moDataTable = oTable
@@ -125,10 +128,10 @@ Public Class CCollection
         End If
 
         If (psOrderBy.Length > 0) Then
-            If (InStr(oCommand.CommandText, " ORDER BY ") = 0) Then
+            If (InStr(oCommand.CommandText.ToUpper, " ORDER BY ") = 0) Then
                 oCommand.CommandText &= " ORDER BY " & psOrderBy
             Else
-                oCommand.CommandText &= " AND " & psOrderBy
+                oCommand.CommandText &= "," & psOrderBy
             End If
         End If
         GetCommand = oCommand
@@ -186,8 +189,8 @@ End Class
     Public Function GetObjectByKey(ByVal poKey As Object) As CObject
         GetObjectByKey = Nothing
         For Each oObject As CObject In Me
-            If oObject.Properties(oObject.Key) IsNot Nothing Then
-                If oObject.Properties(oObject.Key).NewValue = poKey Then
+            If oObject.Properties(oObject.Key.ToLower) IsNot Nothing Then
+                If oObject.Properties(oObject.Key.ToLower).NewValue = poKey Then
                     GetObjectByKey = oObject
                     Exit For
                 End If

@@ -169,7 +169,7 @@ Imports System.Web
         Dim mpColl As CCollection
         ' The key field must already be present. String keys are quoted with doubled apostrophes,
         ' other keys use ToString.
-        Dim loKeyValue As Object = CType(Properties.Item(Me.Key), CData).NewValue
+        Dim loKeyValue As Object = CType(Properties.Item(Me.Key.ToLower), CData).NewValue
         Dim lsKeyValue As String
         If TypeOf loKeyValue Is String Then
             lsKeyValue = "'" & Replace(CStr(loKeyValue), "'", "''") & "'"
@@ -182,9 +182,9 @@ Imports System.Web
             Me.mhtProperties = New Hashtable
             Me.mhtProperties = mpColl.DataObject.Properties
         Else
-            ' When no row matches, the table becomes Nothing. Reading properties afterwards needs
-            ' a new table first.
-            mhtProperties = Nothing
+            ' When no row matches, the table is emptied and State reports IsNew, as after loading
+            ' a key that no row has.
+            mhtProperties = New Hashtable
         End If
     End Sub
     '--------------------------------------------------------------------------------
@@ -224,7 +224,9 @@ Imports System.Web
                             oParam.SqlDbType = SqlDbType.Bit
                         Case "System.Double"
                             oParam.SqlDbType = SqlDbType.Decimal
-                        Case "System.Integer"
+                            ' The number itself, as its text may take exponent form (1E-05), which no decimal reads.
+                            oParam.Value = Properties(sKey.ToLower).NewValue
+                        Case "System.Int32"
                             oParam.sqldbtype = SqlDbType.Int
                     End Select
                     eCommand.Parameters.Add(oParam)
