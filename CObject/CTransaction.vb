@@ -49,9 +49,9 @@ Public Class CTransaction
     End Sub
 
 
-    Public Delegate Sub AfterSaveEventHandler(ByVal poCobject As CObject, ByVal poTransaction As SqlTransaction, ByVal loConnection As SqlConnection)
+    Public Delegate Sub AfterSaveEventHandler(ByVal poCobject As CObject, ByVal poTransaction As SqlTransaction, ByVal poConnection As SqlConnection)
     Public Event AfterSave As AfterSaveEventHandler
-    Public Delegate Sub BeforeSaveEventHandler(ByVal poCObject As CObject, ByVal poTransaction As SqlTransaction, ByVal loConnection As SqlConnection)
+    Public Delegate Sub BeforeSaveEventHandler(ByVal poCObject As CObject, ByVal poTransaction As SqlTransaction, ByVal poConnection As SqlConnection)
     Public Event BeforeSave As BeforeSaveEventHandler
 
     Public Delegate Sub TransactionOutputEventHandler(ByVal poOutPut As Object)

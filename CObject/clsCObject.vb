@@ -135,12 +135,12 @@ Imports System.Web
         ' matches, the table stays empty and State reports IsNew.
         Me.New()
 
-        Dim mpColl As CCollection
+        Dim loColl As CCollection
         ' Call this CObject's base collection method; won't pass any addt'l focus words
-        mpColl = New CCollection(Me.Clone(), Me.Key & " = " & piKey.ToString, False)
-        If Not mpColl.DataObject Is Nothing Then
+        loColl = New CCollection(Me.Clone(), Me.Key & " = " & piKey.ToString, False)
+        If Not loColl.DataObject Is Nothing Then
             ' Get the property Hash from the data object (stuffed w/ all datafields)
-            Me.mhtProperties = mpColl.DataObject.Properties
+            Me.mhtProperties = loColl.DataObject.Properties
         End If
     End Sub
 
@@ -152,13 +152,13 @@ Imports System.Web
     Sub New(ByVal psKey As String)
         Me.New()
 
-        Dim mpColl As CCollection
+        Dim loColl As CCollection
         ' Call this CObject's base collection method; wont' pass any addt'l focus words
 
-        mpColl = New CCollection(Me.Clone(), Me.Key & " = '" & Replace(psKey, "'", "''") & "'", False)
-        If Not mpColl.DataObject Is Nothing Then
+        loColl = New CCollection(Me.Clone(), Me.Key & " = '" & Replace(psKey, "'", "''") & "'", False)
+        If Not loColl.DataObject Is Nothing Then
             ' Get the property Hash from the data object (stuffed w/ all datafields)
-            mhtProperties = mpColl.DataObject.Properties
+            mhtProperties = loColl.DataObject.Properties
         End If
     End Sub
 
@@ -166,7 +166,7 @@ Imports System.Web
     Public MustOverride ReadOnly Property Key() As String
 
     Public Overridable Sub Refresh()
-        Dim mpColl As CCollection
+        Dim loColl As CCollection
         ' The key field must already be present. String keys are quoted with doubled apostrophes,
         ' other keys use ToString.
         Dim loKeyValue As Object = CType(Properties.Item(Me.Key.ToLower), CData).NewValue
@@ -176,11 +176,11 @@ Imports System.Web
         Else
             lsKeyValue = loKeyValue.ToString
         End If
-        mpColl = New CCollection(Me.Clone(), Me.Key & " = " & lsKeyValue, False)
-        If Not mpColl.DataObject Is Nothing Then
+        loColl = New CCollection(Me.Clone(), Me.Key & " = " & lsKeyValue, False)
+        If Not loColl.DataObject Is Nothing Then
             ' Get the property Hash from the data object (stuffed w/ all datafields)
             Me.mhtProperties = New Hashtable
-            Me.mhtProperties = mpColl.DataObject.Properties
+            Me.mhtProperties = loColl.DataObject.Properties
         Else
             ' When no row matches, the table is emptied and State reports IsNew, as after loading
             ' a key that no row has.
@@ -200,7 +200,7 @@ Imports System.Web
     End Property
 
     Public Function GetProcedure(ByVal peCommandType As CommandType) As SqlCommand
-        Dim eCommand As New SqlCommand
+        Dim loCommand As New SqlCommand
         Dim sProc As String = ProcedureSigniture(peCommandType)
         Dim sKey As String
         Dim oParam As SqlParameter
@@ -210,7 +210,7 @@ Imports System.Web
             If sProc.ToLower.IndexOf("{" & sKey & "}") >= 0 Then
                 'The field in question is not allowed to be passed, delete the entry from the signature. 
                 If Not IsDBNull(Properties(sKey.ToLower).newvalue) Then
-                    oParam = eCommand.CreateParameter
+                    oParam = loCommand.CreateParameter
                     oParam.ParameterName = "@" & sKey.Replace(" ", "_").Replace("[", "").Replace("]", "")
                     oParam.Value = HTMLEnCode(CType(Properties(sKey.ToLower).newvalue, String))
 
@@ -229,7 +229,7 @@ Imports System.Web
                         Case "System.Int32"
                             oParam.sqldbtype = SqlDbType.Int
                     End Select
-                    eCommand.Parameters.Add(oParam)
+                    loCommand.Parameters.Add(oParam)
                     ' Each replacement lower-cases the whole command text.
                     sProc = sProc.ToLower.Replace("{" & sKey & "}", "@" & sKey.Replace(" ", "_").Replace("[", "").Replace("]", ""))
                 End If
@@ -239,14 +239,14 @@ Imports System.Web
         Do While sProc.IndexOf("{") > -1
             ' Each pass replaces every occurrence of the first leftover placeholder with NULL.
             ' Every '{' must have a '}' after it.
-            Dim lsStart As Integer = sProc.IndexOf("{")
-            Dim lsEnd As Integer = sProc.IndexOf("}") + 1
-            Dim lsToReplace As String = sProc.Substring(lsStart, lsEnd - lsStart)
+            Dim liStart As Integer = sProc.IndexOf("{")
+            Dim liEnd As Integer = sProc.IndexOf("}") + 1
+            Dim lsToReplace As String = sProc.Substring(liStart, liEnd - liStart)
             'Cover the nulls case.
             sProc = sProc.Replace(lsToReplace, "NULL")
         Loop
-        eCommand.CommandText = sProc
-        Return eCommand
+        loCommand.CommandText = sProc
+        Return loCommand
     End Function
 
     '--------------------------------------------------------------------------------
@@ -278,17 +278,17 @@ Imports System.Web
         Next
         Dim asParts() As String
         Dim i As Integer
-        Dim _part As String
+        Dim lsPart As String
         asParts = sStatement.Split(New Char() {"{"c})
         sStatement = ""
         For i = asParts.GetLowerBound(0) To asParts.GetUpperBound(0)
             If InStr(asParts(i), "}") Then
-                _part = Mid(asParts(i), InStr(asParts(i), "}") + 1)
-                _part = "NULL" & _part
+                lsPart = Mid(asParts(i), InStr(asParts(i), "}") + 1)
+                lsPart = "NULL" & lsPart
             Else
-                _part = asParts(i)
+                lsPart = asParts(i)
             End If
-            sStatement = sStatement & _part
+            sStatement = sStatement & lsPart
         Next
         oValue = Nothing
         Return sStatement

@@ -64,11 +64,11 @@ End Enum
 #Region " Public Class Methods "
  Public Function GetDataTable(ByVal psSQL As String) As DataTable
   Using loCmd As SqlCommand = Me.Command(psSQL)
-   Dim aoDA As New SqlDataAdapter(loCmd)
-   Dim aoDT As New DataTable
-   aoDA.Fill(aoDT)
+   Dim loDA As New SqlDataAdapter(loCmd)
+   Dim loDT As New DataTable
+   loDA.Fill(loDT)
    loCmd.Connection.Close()
-   Return aoDT
+   Return loDT
   End Using
  End Function
 
@@ -92,9 +92,9 @@ End Enum
    loCmd.Transaction = loCmd.Connection.BeginTransaction
    loResult = loCmd.ExecuteScalar
 
-   Dim loSwitch As Boolean = If(GetEnvironmentVariable("TestMode") IsNot Nothing, CBool(GetEnvironmentVariable("TestMode")), False)
+   Dim lbTestMode As Boolean = If(GetEnvironmentVariable("TestMode") IsNot Nothing, CBool(GetEnvironmentVariable("TestMode")), False)
 
-   If loSwitch Then
+   If lbTestMode Then
     loCmd.Transaction.Rollback()
    Else
     loCmd.Transaction.Commit()
