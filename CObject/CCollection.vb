@@ -15,7 +15,7 @@ Public Class CCollection
 
     Private disposedValue As Boolean = False        ' To detect redundant calls
 
-#Region " Class specif "
+#Region " Constructors "
     Public Sub New(ByVal CObject As CObject, Optional ByVal ReturnDataTable As Boolean = False)
         Dim oCon As New ConnectionServer.Connection()
         moCObject = CObject

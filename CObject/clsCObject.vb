@@ -5,7 +5,7 @@ Imports System.Web
 '==============================================================================================================================
 ' CObject: Base object for course concept with SQL-based data object
 '==============================================================================================================================
-<serializable()> MustInherit Public Class CObject
+<Serializable()> MustInherit Public Class CObject
 
 #Region "Properties"
     ''' <summary>
@@ -77,11 +77,11 @@ Imports System.Web
         Dim sReturnString As String = String.Empty
         'If we werent passed a thread instantiate one, this is provide capability to format strings for a different culture
         'than the server is setup for
-        dim loCultureinfo as System.Globalization.CultureInfo
+        Dim loCultureInfo As System.Globalization.CultureInfo
         If pCultureInfo Is Nothing Then
             loCultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-        else
-            loCultureinfo = pCultureinfo
+        Else
+            loCultureInfo = pCultureInfo
         End If
         Select Case f
             Case StringFormat.GeneralDateTime
@@ -209,10 +209,10 @@ Imports System.Web
             ' SetProperty stores them, can match.
             If sProc.ToLower.IndexOf("{" & sKey & "}") >= 0 Then
                 'The field in question is not allowed to be passed, delete the entry from the signature. 
-                If Not IsDBNull(Properties(sKey.ToLower).newvalue) Then
+                If Not IsDBNull(Properties(sKey.ToLower).NewValue) Then
                     oParam = loCommand.CreateParameter
                     oParam.ParameterName = "@" & sKey.Replace(" ", "_").Replace("[", "").Replace("]", "")
-                    oParam.Value = HTMLEnCode(CType(Properties(sKey.ToLower).newvalue, String))
+                    oParam.Value = HTMLEnCode(CType(Properties(sKey.ToLower).NewValue, String))
 
                     Select Case Properties(sKey.ToLower).NewValue.GetType.FullName
                         Case "System.String"
@@ -227,7 +227,7 @@ Imports System.Web
                             ' The number itself, as its text may take exponent form (1E-05), which no decimal reads.
                             oParam.Value = Properties(sKey.ToLower).NewValue
                         Case "System.Int32"
-                            oParam.sqldbtype = SqlDbType.Int
+                            oParam.SqlDbType = SqlDbType.Int
                     End Select
                     loCommand.Parameters.Add(oParam)
                     ' Each replacement lower-cases the whole command text.
@@ -259,7 +259,7 @@ Imports System.Web
         Dim sKey As String
         Dim oValue As Object
         For Each sKey In Properties.Keys
-            If Not IsDBNull(Properties(sKey.ToLower).newvalue) Then
+            If Not IsDBNull(Properties(sKey.ToLower).NewValue) Then
                 Select Case Properties(sKey.ToLower).NewValue.GetType.FullName
                     Case "System.String"
                         oValue = "'" & Replace(Properties(sKey.ToLower).NewValue.ToString(), "'", "''") & "'"
@@ -526,7 +526,7 @@ Imports System.Web
             Return mbTestMode
         End Get
         Set(ByVal Value As Boolean)
-            mbTestMode = value
+            mbTestMode = Value
         End Set
     End Property
 
