@@ -138,16 +138,13 @@ Public Class CCollection
     End Function
 
     Private Sub MakeSelect(ByVal psFilter As String, ByVal psOrderBy As String)
-        Dim oCDataTable As New CDataTable
-
         MakeDatatable(psFilter, psOrderBy)
         If mbReturnDataTable Then
         Else
-            oCDataTable = moCDataTable
-            If oCDataTable.Count = 0 Then
+            If moCDataTable.Count = 0 Then
                 moSingleObject = Nothing
-            ElseIf oCDataTable.Count >= 1 Then
-                moSingleObject = CType(oCDataTable(0), CObject)
+            ElseIf moCDataTable.Count >= 1 Then
+                moSingleObject = CType(moCDataTable(0), CObject)
             End If
         End If
     End Sub

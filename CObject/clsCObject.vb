@@ -179,7 +179,6 @@ Imports System.Web
         loColl = New CCollection(Me.Clone(), Me.Key & " = " & lsKeyValue, False)
         If Not loColl.DataObject Is Nothing Then
             ' Get the property Hash from the data object (stuffed w/ all datafields)
-            Me.mhtProperties = New Hashtable
             Me.mhtProperties = loColl.DataObject.Properties
         Else
             ' When no row matches, the table is emptied and State reports IsNew, as after loading

@@ -3,7 +3,6 @@ Option Explicit On
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Environment
-Imports System.MarshalByRefObject
 Imports System.Configuration
 Imports System.Configuration.ConfigurationManager
 Imports System.Text.RegularExpressions
@@ -44,7 +43,6 @@ End Enum
 
  Public Sub New()
   MyBase.New()
-  Dim loSettings As New AppSettingsReader()
  End Sub
 
  Public Sub New(ByVal peDataBase As SourceDataBase)
